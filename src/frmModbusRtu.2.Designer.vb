@@ -1,0 +1,67 @@
+Partial Class frmModbusRtu
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents Panel12 As System.Windows.Forms.Panel
+    Friend WithEvents Panel11 As System.Windows.Forms.Panel
+    Friend WithEvents labItems As System.Windows.Forms.Label
+    Friend WithEvents Splitter1 As System.Windows.Forms.Splitter
+    Friend WithEvents PanelModbusLeft As System.Windows.Forms.Panel
+    Friend WithEvents TreeViewDevices As System.Windows.Forms.TreeView
+    Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
+    Friend WithEvents TimerConnect As System.Windows.Forms.Timer
+    Friend WithEvents TimerState As System.Windows.Forms.Timer
+    Friend WithEvents btnOpenFile As System.Windows.Forms.Button
+    Friend WithEvents labProcess As System.Windows.Forms.Label
+    Friend WithEvents PanelDownPro As System.Windows.Forms.Panel
+    Friend WithEvents ProgressBar1 As System.Windows.Forms.ProgressBar
+    Friend WithEvents PanelFirst As System.Windows.Forms.Panel
+    Friend WithEvents btnOpen1 As System.Windows.Forms.Button
+    Friend WithEvents txtRecMap As System.Windows.Forms.TextBox
+    Friend WithEvents btnOpen As System.Windows.Forms.Button
+    Friend WithEvents btnSaveAs As System.Windows.Forms.Button
+    Friend WithEvents btnSetSend As System.Windows.Forms.Button
+    Friend WithEvents btnOpen2 As System.Windows.Forms.Button
+    Friend WithEvents Panel5 As System.Windows.Forms.Panel
+    Friend WithEvents Panel9 As System.Windows.Forms.Panel
+    Friend WithEvents btnSetBase As System.Windows.Forms.Button
+    Friend WithEvents btnReadSend As System.Windows.Forms.Button
+    Friend WithEvents btnReadRec As System.Windows.Forms.Button
+    Friend WithEvents btnDownLoad As System.Windows.Forms.Button
+    Friend WithEvents txtCanBaud As System.Windows.Forms.TextBox
+
+    Friend WithEvents btnUpLoad As System.Windows.Forms.Button
+    Friend WithEvents Panel10 As System.Windows.Forms.Panel
+    Friend WithEvents btnSetRec As System.Windows.Forms.Button
+    Friend WithEvents btnDownApp As System.Windows.Forms.Button
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
+    Friend WithEvents btnConnect As System.Windows.Forms.Button
+    Friend WithEvents Panel8 As System.Windows.Forms.Panel
+    Friend WithEvents Panel3 As System.Windows.Forms.Panel
+    Friend WithEvents Panel2 As System.Windows.Forms.Panel
+    Friend WithEvents labFileName As System.Windows.Forms.Label
+    Friend WithEvents txtGateWay As System.Windows.Forms.TextBox
+    Friend WithEvents OpenFileDialog1 As System.Windows.Forms.OpenFileDialog
+    Friend WithEvents txtMask As System.Windows.Forms.TextBox
+    Friend WithEvents btnConnect2 As System.Windows.Forms.Button
+    Friend WithEvents txtIP As System.Windows.Forms.TextBox
+    Friend WithEvents Panel4 As System.Windows.Forms.Panel
+    Friend WithEvents btnWriteSn As System.Windows.Forms.Button
+    Friend WithEvents StatusStrip3 As System.Windows.Forms.StatusStrip
+    Friend WithEvents ToolStripStatusLabel3 As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents PanelCMB232 As System.Windows.Forms.Panel
+    Friend WithEvents btnWrite As System.Windows.Forms.Button
+    Friend WithEvents btnRead As System.Windows.Forms.Button
+    Friend WithEvents btnDefault As System.Windows.Forms.Button
+    Friend WithEvents TabControl1 As System.Windows.Forms.TabControl
+    Friend WithEvents TabPage1 As System.Windows.Forms.TabPage
+    Friend WithEvents labEndSignHEX As System.Windows.Forms.Label
+    Friend WithEvents labStartSignHEX As System.Windows.Forms.Label
+    Friend WithEvents GroupBox9 As System.Windows.Forms.GroupBox
+    Friend WithEvents GroupBox4 As System.Windows.Forms.GroupBox
+    Friend WithEvents txtEndSign As System.Windows.Forms.TextBox
+    Friend WithEvents labEndSign As System.Windows.Forms.Label
+    Friend WithEvents txtStartSign As System.Windows.Forms.TextBox
+    Friend WithEvents labStartSign As System.Windows.Forms.Label
+    Friend WithEvents GroupBox8 As System.Windows.Forms.GroupBox
+    Friend WithEvents labInterval2 As System.Windows.Forms.Label
+End Class
