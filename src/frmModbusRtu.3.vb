@@ -90,8 +90,8 @@ Partial Public Class frmModbusRtu
     End Sub
     ''' <summary>
     ''' Opens the port, sends vOpen with its CRC and waits for a reply. Success needs at least 16
-    ''' bytes beginning 0A 04; the eleven bytes from offset 5 are then appended to mdeviceSn, which
-    ''' is not cleared first. On failure the receive thread is aborted and the port closed.
+    ''' bytes beginning 0A 04; the eleven bytes from offset 5 then become mdeviceSn, so a reconnect
+    ''' shows the serial number once. On failure the receive thread is aborted and the port closed.
     ''' </summary>
     Public Function Connect(ByVal mComNum As Integer) As Boolean
         Dim j, k As Integer
@@ -126,6 +126,7 @@ Partial Public Class frmModbusRtu
 
 
                     If inBuf(0) = &HA And inBuf(1) = &H4 Then
+                        mdeviceSn = ""
                         For k = 0 To 10
                             mdeviceSn &= Chr(inBuf(5 + k))
                         Next

@@ -9,7 +9,7 @@ Partial Public Class frmModbusRtu
     Inherits System.Windows.Forms.Form
 
     ' Methods
-    Public Function GetMapValue2(ByVal strTemp As String, ByRef mBuf As Byte(), ByVal start As Short) As Object
+    Public Function GetMapValue2(ByVal strTemp As String, ByRef mBuf As Byte(), Optional ByVal start As Short = 0) As Object
         ' Packs one text line per record into mBuf: a count byte, then 11 bytes per record.
         ' Returns the bytes written (1 + 11 * lines, e.g. 23 for two lines), or 0 on any bad line.
         Dim num4 As Integer

@@ -252,7 +252,7 @@ Partial Public Class frmModbusRtu
                     ' Two bytes, high first, give the version in hundredths. For example 0x00,
                     ' 0xD7 is 215 and shows as "2.15".
                     HardVer = inBuf(2) * 256 + inBuf(3)
-                    Me.labVer.Text = Format((HardVer) / 100, "###0.##")
+                    Me.labVer.Text = Microsoft.VisualBasic.Format((HardVer) / 100, "###0.##")
                     Return True
                 End If
             End If
