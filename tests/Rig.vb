@@ -35,3 +35,29 @@ Friend Module Rig
         Return name
     End Function
 End Module
+
+Friend Module FormHelpers
+    ''' <summary>Answers the connect dialog with OK, as a user reconnecting does.</summary>
+    Public Sub AcceptDialog(ByVal f As Form)
+        Dim dialog As dlgConnect = TryCast(f, dlgConnect)
+        If dialog IsNot Nothing Then dialog.OK_Button.PerformClick()
+    End Sub
+
+    ''' <summary>A row's cells joined by commas.</summary>
+    Public Function Row(ByVal item As ListViewItem) As String
+        Return String.Join(",", item.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text))
+    End Function
+
+    Public Function Rows(ByVal list As ListView) As String()
+        Return list.Items.Cast(Of ListViewItem).Select(AddressOf Row).ToArray()
+    End Function
+
+    Public Sub SelectNode(ByVal form As frmModbusRtu, ByVal text As String)
+        form.TreeViewDevices.SelectedNode = form.TreeViewDevices.Nodes(0).Nodes.Cast(Of TreeNode).First(Function(n) n.Text = text)
+    End Sub
+
+    Public Sub SelectOnly(ByVal list As ListView, ByVal index As Integer)
+        list.SelectedItems.Clear()
+        list.Items(index).Selected = True
+    End Sub
+End Module

@@ -60,7 +60,7 @@ Friend Class Ui
                 End If
                 Dim controls As List(Of Control) = AllControls(f)
                 Dim accept As Button = controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text = "Open" OrElse b.Text = "Save")
-                Dim name As ComboBox = controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.GetType() Is GetType(ComboBox))
+                Dim name As ComboBox = controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle <> ComboBoxStyle.DropDownList)
                 If accept IsNot Nothing AndAlso name IsNot Nothing Then
                     If Files.Count = 0 Then
                         f.Close()
