@@ -76,7 +76,8 @@ Partial Public Class frmModbusRtu
             Else
                 If inBufIndex >= 8 Then
                     If (inBuf(0) = &H1A) And (inBuf(1) = &H1) Then
-                        ' Reply bytes 2 to 12 are appended to mdeviceSn as 11 characters.
+                        ' Reply bytes 2 to 12 become mdeviceSn, 11 characters.
+                        mdeviceSn = ""
                         For j = 0 To 10
                             mdeviceSn = mdeviceSn + Chr(inBuf(2 + j))
                         Next
