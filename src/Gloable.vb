@@ -74,9 +74,10 @@ Module Gloable
                 End If
                 rStr = bStr(rL).ToUpper
                 ' This is a prefix test, and the value is everything after the key plus one
-                ' separator character. For example, "Port=3" with key "port" gives "3".
+                ' separator character, "" when nothing follows. For example, "Port=3" with key
+                ' "port" gives "3".
                 If rStr.StartsWith(mContent) Then
-                    Return bStr(rL).Substring(mContent.Length + 1)
+                    Return Mid(bStr(rL), mContent.Length + 2)
                 End If
             Next rL
         Else

@@ -197,12 +197,15 @@ Partial Public Class frmModbusRtu
         mBuf(11) = 0
         mBuf(12) = 1
         SendData(mBuf, 0, 13)
+        ' Cleared after sending, so an earlier acknowledgement does not end this wait.
+        RecOK = False
         start = Now
         Do
             ' Polls every 9 ms for up to 4 s, and only RecOK ends the wait early. On timeout the
             ' socket of mTcp is closed and readBuffer is parsed anyway, but nothing is shown
             ' unless it starts with CONFIG_ACK.
             Thread.Sleep(9)
+            Application.DoEvents()
             tmpStart = Now
             mSpan = tmpStart - start
             If RecOK = True Then
@@ -481,9 +484,12 @@ Partial Public Class frmModbusRtu
         mBuf(12) = 2
 
         SendData(mBuf, 0, 13)
+        ' Cleared after sending, so an earlier acknowledgement does not end this wait.
+        RecOK = False
         start = Now
         Do
             Thread.Sleep(9)
+            Application.DoEvents()
             tmpStart = Now
             mSpan = tmpStart - start
             If RecOK = True Then
@@ -562,10 +568,10 @@ Partial Public Class frmModbusRtu
     End Sub
     ''' <summary>
     ''' Renders mLen entries of 8 bytes each from start, one per line, joined by CRLF with no
-    ''' trailing break. The little-endian id prints as hex, leaving out any of its top three bytes
-    ''' that is 00; the low byte always shows. The other four bytes print in decimal through Str,
-    ''' which puts a space before each number. For example, 81 01 00 00 01 02 1F 03 prints "0181, 1,
-    ''' 2, 31, 3".
+    ''' trailing break. The little-endian id prints as hex, leaving out the leading 00 bytes of its
+    ''' top three; the low byte always shows. The address prints as two hex digits, as GetMapValue
+    ''' reads it, and the other three bytes in decimal through Str, which puts a space before each
+    ''' number. For example, 81 01 00 00 01 02 1F 03 prints "0181, 1, 2,1F, 3".
     ''' </summary>
     Public Function MapValueToStr(ByVal mLen As Integer, ByVal rbuf() As Byte, ByVal start As Int16) As String
         Dim strTemp, strTmp As String
@@ -587,11 +593,11 @@ Partial Public Class frmModbusRtu
                 strTemp &= strTmp
             End If
             strTmp = myHex(rbuf(icnt + 2))
-            If strTmp <> "00" Then
+            If strTmp <> "00" Or rbuf(icnt + 3) <> 0 Then
                 strTemp &= strTmp
             End If
             strTmp = myHex(rbuf(icnt + 1))
-            If strTmp <> "00" Then
+            If strTmp <> "00" Or rbuf(icnt + 3) <> 0 Or rbuf(icnt + 2) <> 0 Then
                 strTemp &= strTmp
             End If
             strTemp &= myHex(rbuf(icnt)) & ","
@@ -600,7 +606,7 @@ Partial Public Class frmModbusRtu
             icnt += 1
             strTemp &= Str(rbuf(icnt)) & ","
             icnt += 1
-            strTemp &= Str(rbuf(icnt)) & ","
+            strTemp &= myHex(rbuf(icnt)) & ","
             icnt += 1
             strTemp &= Str(rbuf(icnt))
             If i < mLen - 1 Then
@@ -638,9 +644,12 @@ Partial Public Class frmModbusRtu
         mBuf(12) = 3
 
         SendData(mBuf, 0, 13)
+        ' Cleared after sending, so an earlier acknowledgement does not end this wait.
+        RecOK = False
         start = Now
         Do
             Thread.Sleep(9)
+            Application.DoEvents()
             tmpStart = Now
             mSpan = tmpStart - start
             If RecOK = True Then
@@ -794,9 +803,9 @@ Partial Public Class frmModbusRtu
         Dim i As Int16 = start
 
 
-        ' An empty line, including the one a trailing newline leaves, throws in the CR check
-        ' below, and the whole parse then returns 0.
-        secLine = strTemp.Split(vbLf)
+        ' Line breaks at the end are dropped first, so a trailing newline leaves no empty line. An
+        ' empty line elsewhere throws in the CR check below, and the whole parse then returns 0.
+        secLine = strTemp.TrimEnd(vbCr, vbLf).Split(vbLf)
         icnt = 0
 
         mLen = secLine.Length

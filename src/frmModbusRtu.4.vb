@@ -14,7 +14,8 @@ Partial Public Class frmModbusRtu
         ' Returns the bytes written (1 + 11 * lines, e.g. 23 for two lines), or 0 on any bad line.
         Dim num4 As Integer
         Dim num7 As Integer = start
-        Dim str As String = strTemp
+        ' Line breaks at the end are dropped, so a trailing line feed leaves no empty line.
+        Dim str As String = strTemp.TrimEnd(ControlChars.Cr, ControlChars.Lf)
         Dim delimiter As Char() = New Char(0) {}
         delimiter(0) = ControlChars.Lf
         Dim strArray As String() = str.Split(delimiter)
@@ -32,8 +33,8 @@ Partial Public Class frmModbusRtu
             Dim num5 As Integer = (strArray.Length - 1)
             num4 = 0
             Do While (num4 <= num5)
-                ' An empty line, such as one left by a trailing line feed, throws on this
-                ' Substring, and the Catch turns the whole call into 0.
+                ' An empty line between records throws on this Substring, and the Catch turns the
+                ' whole call into 0.
                 If (strArray(num4).Substring((strArray(num4).Length - 1)) = vbCr) Then
                     strArray(num4) = strArray(num4).Substring(0, (strArray(num4).Length - 1))
                 End If
@@ -74,8 +75,8 @@ Partial Public Class frmModbusRtu
                         mBuf(num7) = CByte((num2 Mod &H100))
                         num7 += 1
                         ' The text form of this field is "1" followed by two hex digits, as
-                        ' MapValueToSend writes it. Only the low byte is stored, e.g. "1A3" is
-                        ' 0x1A3, minus 256 is 0xA3.
+                        ' MapValueToSend and MapValueToStr2 write it. Only the low byte is
+                        ' stored, e.g. "1A3" is 0x1A3, minus 256 is 0xA3.
                         num2 = Convert.ToUInt16(array(3), 16)
                         num2 -= 256
                         mBuf(num7) = CByte((num2 Mod &H100))
@@ -119,18 +120,18 @@ Partial Public Class frmModbusRtu
         Dim num2 As Integer = (mLen - 1)
         Dim num As Integer = 0
         Do While (num <= num2)
-            ' Of the top three ID bytes, any whose hex text is "00" is left out. The lowest byte
-            ' is always printed.
+            ' Of the top three ID bytes, the leading ones whose hex text is "00" are left out. The
+            ' lowest byte is always printed.
             hexText = myHex(rbuf(pos + 3))
             If (hexText <> "00") Then
                 aTyte = (aTyte & hexText)
             End If
             hexText = myHex(rbuf(pos + 2))
-            If (hexText <> "00") Then
+            If (hexText <> "00") Or (rbuf(pos + 3) <> 0) Then
                 aTyte = (aTyte & hexText)
             End If
             hexText = myHex(rbuf(pos + 1))
-            If (hexText <> "00") Then
+            If (hexText <> "00") Or (rbuf(pos + 3) <> 0) Or (rbuf(pos + 2) <> 0) Then
                 aTyte = (aTyte & hexText)
             End If
             aTyte = (aTyte & myHex(rbuf(pos)) & ",")
@@ -140,7 +141,8 @@ Partial Public Class frmModbusRtu
             pos += 1
             aTyte = (aTyte & Str(rbuf(pos)) & ",")
             pos += 1
-            aTyte = (aTyte & Str(rbuf(pos)) & ",")
+            ' The address in the "1" and two hex digits form that GetMapValue2 reads.
+            aTyte = (aTyte & "1" & myHex(rbuf(pos)) & ",")
             pos += 1
             aTyte = (aTyte & Str(rbuf(pos)) & ",")
             pos += 1
@@ -522,9 +524,9 @@ Partial Public Class frmModbusRtu
                                     tempValue = ((tempValue * 256) + readBuffer((begin + 1)))
                                     tempValue = ((tempValue * 256) + readBuffer(begin))
                                     begin += 3
-                                    ' A baud index above 16 is shown as 0. For example, 7 is the
-                                    ' "9600" entry in the combo list.
-                                    If (tempValue > 16) Then
+                                    ' A baud index above 11, past the combo list, is shown as 0.
+                                    ' For example, 7 is the "9600" entry in the combo list.
+                                    If (tempValue > 11) Then
                                         tempValue = 0
                                     End If
                                     Me.ListViewComm.Items.Item(1).SubItems.Item(1).Text = tempValue.ToString

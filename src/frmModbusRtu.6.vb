@@ -16,7 +16,8 @@ Partial Public Class frmModbusRtu
         Dim lastPack As Byte
         Dim tBuf() As Byte
         ' The image is read into this fixed buffer with indices 0 to 40960, so the file must be at
-        ' most 40961 bytes. That total fits in ptr as a UShort.
+        ' most 40961 bytes; a larger one does not fit and the upload returns False. That total
+        ' fits in ptr as a UShort.
         Dim app(40960) As Byte
 
         Me.OpenFileDialog1.InitialDirectory = Application.StartupPath
@@ -32,9 +33,14 @@ Partial Public Class frmModbusRtu
 
             Str = Me.OpenFileDialog1.FileName
             fs = File.OpenRead(Str)
-            length = CInt(fs.Length)
-            readLength = fs.Read(app, 0, length)
-            fs.Close()
+            Try
+                length = CInt(fs.Length)
+                readLength = fs.Read(app, 0, length)
+            Catch ex As ArgumentException
+                Return False
+            Finally
+                fs.Close()
+            End Try
         Else
             Return False
         End If
@@ -595,12 +601,12 @@ Partial Public Class frmModbusRtu
         Dim cnt As Byte
         s = s.Trim(" ")
         ' The last token goes to mCFG(10). Fewer than four tokens update only the low slots and
-        ' keep the rest, and a fifth token would reach mCFG(14). A bad token stops the loop after
-        ' the earlier slots are already written.
+        ' keep the rest. A bad token, or a fifth one, stops the loop after the earlier slots are
+        ' already written.
         strs = s.Split(" ")
         cnt = 0
         For i = 0 To strs.Length - 1
-            If CHKdat(strs(strs.Length - 1 - i)) = True Then
+            If i < 4 AndAlso CHKdat(strs(strs.Length - 1 - i)) = True Then
                 mCFG(10 + i) = HexToDec(strs(strs.Length - 1 - i))
                 cnt = cnt + 1
             Else
@@ -627,7 +633,7 @@ Partial Public Class frmModbusRtu
         strs = s.Split(" ")
         cnt = 0
         For i = 0 To strs.Length - 1
-            If CHKdat(strs(strs.Length - 1 - i)) = True Then
+            If i < 4 AndAlso CHKdat(strs(strs.Length - 1 - i)) = True Then
                 ' Same token order as txtSendSign, with slots 16 to 19.
                 mCFG(16 + i) = HexToDec(strs(strs.Length - 1 - i))
                 cnt = cnt + 1
@@ -647,8 +653,8 @@ Partial Public Class frmModbusRtu
         strs = s.Split(" ")
         cnt = 0
         For i = 0 To strs.Length - 1
-            If CHKdat(strs(strs.Length - 1 - i)) = True Then
-                ' Same token order, with slots 20 to 23, so a fifth token would reach mCFG(24).
+            If i < 4 AndAlso CHKdat(strs(strs.Length - 1 - i)) = True Then
+                ' Same token order, with slots 20 to 23.
                 mCFG(20 + i) = HexToDec(strs(strs.Length - 1 - i))
                 cnt = cnt + 1
             Else
@@ -679,7 +685,7 @@ Partial Public Class frmModbusRtu
                 End If
             Else
                 Dim Ver As String = item.SubItems(1).Text
-                If Ver <> item.SubItems(1).Text Then
+                If Ver <> Me.txtComEdit.Text Then
                     item.BackColor = UpdateColor
                     item.SubItems(1).Text = Me.txtComEdit.Text
                 End If

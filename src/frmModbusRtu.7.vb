@@ -31,17 +31,23 @@ Partial Public Class frmModbusRtu
         Dim Islast As Byte
         Dim m_binaryWrite As System.IO.FileStream
         Dim m_File As String
-        Dim m_binaryLen As Short
-        Dim m_binaryR As Short
+        Dim m_binaryLen As Integer
+        Dim m_binaryR As Integer
         Dim j1 As Short
         Dim txBuf() As Byte
         '判断要加载的文件是否有效
         If OpenFileDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
             m_File = OpenFileDialog1.FileName
             m_binaryWrite = File.OpenRead(m_File)
-            m_binaryLen = CShort(m_binaryWrite.Length)
-            m_binaryR = CShort(m_binaryWrite.Read(b, 0, m_binaryLen))
-            m_binaryWrite.Close()
+            Try
+                m_binaryLen = CInt(m_binaryWrite.Length)
+                m_binaryR = m_binaryWrite.Read(b, 0, m_binaryLen)
+            Catch ex As ArgumentException
+                ' A file larger than b does not fit.
+                Return False
+            Finally
+                m_binaryWrite.Close()
+            End Try
         Else
             Return False
         End If
@@ -74,7 +80,7 @@ Partial Public Class frmModbusRtu
                 MsgBox("down Device app over time1!")
                 Exit Function
             Else
-                If inBufIndex >= 8 Then
+                If inBufIndex >= 13 Then
                     If (inBuf(0) = &H1A) And (inBuf(1) = &H1) Then
                         ' Reply bytes 2 to 12 become mdeviceSn, 11 characters.
                         mdeviceSn = ""
@@ -139,7 +145,7 @@ Partial Public Class frmModbusRtu
             ' This is the last block once 64 or fewer bytes remain. For 1000 bytes, blocks 0 to 14
             ' are full, and block 15 carries 40 bytes and ends the loop. For 128 bytes, block 1
             ' carries 64 and ends the loop.
-            If (CShort(m_binaryLen - k) > (i * k)) Then
+            If ((m_binaryLen - k) > (i * k)) Then
                 txBuf(2) = k
             Else
                 txBuf(2) = CByte(m_binaryLen - (i * k))
@@ -189,7 +195,7 @@ Partial Public Class frmModbusRtu
         ReDim txBuf(7)
         txBuf(0) = &H1A
         txBuf(1) = &H4
-
+        c = m_binaryLen
         txBuf(2) = c Mod 256
         c = c \ 256
         txBuf(3) = c Mod 256
@@ -266,8 +272,9 @@ Partial Public Class frmModbusRtu
         ReDim buf(0)
         Labstate.BackColor = Color.Yellow
         buf(0) = &H7F
-        SendBinData(buf, 1, 1)
-        Labstate.Text = "Connect ok"
+        If SendBinData(buf, 1, 1) = 1 Then
+            Labstate.Text = "Connect ok"
+        End If
     End Sub
     ''' <summary>
     ''' Writes the first TXLEN bytes. With RXLEN 0 it returns 0 at once without waiting. Otherwise
@@ -371,7 +378,10 @@ Partial Public Class frmModbusRtu
 
         buf(0) = &HFF
         buf(1) = &H0
-        SendBinData(buf, 2, 1)
+        If SendBinData(buf, 2, 1) <> 1 Then
+            Labstate.BackColor = Color.Red
+            Exit Sub
+        End If
         Labstate.Text = "Earse flash ok"
         Start = Environment.TickCount
         Labstate.Text = "Writing"
@@ -384,11 +394,11 @@ Partial Public Class frmModbusRtu
             buf(1) = &HCE
             SendBinData(buf, 2, 1)
             ReDim buf(5)
-            ' Address bytes go high byte first. The page index sits in the third byte and the last
-            ' byte is 0, so page X starts X*256 bytes on. For example, X=3 gives 08 00 03 00,
-            ' followed by the XOR checksum of those four bytes.
+            ' Address bytes go high byte first. The page index sits in the second and third bytes
+            ' and the last byte is 0, so page X starts X*256 bytes on. For example, X=3 gives 08 00
+            ' 03 00 and X=259 gives 08 01 03 00, followed by the XOR checksum of those four bytes.
             buf(0) = &H8
-            buf(1) = CByte(X / 256 / 256)
+            buf(1) = CByte(X \ 256)
             buf(2) = X Mod 256
             buf(3) = 0
             buf(4) = Crccalc(buf, 4)
@@ -405,9 +415,8 @@ Partial Public Class frmModbusRtu
                 crc = crc Xor buf(0)
             Next
             buf(0) = crc
-            SendBinData(buf, 1, 1)
-            ' Recvbuff(0) holds the single reply byte to the page checksum.
-            If (Recvbuff(0) <> &H79) Then
+            ' 1 only when the page checksum is answered in time with &H79.
+            If (SendBinData(buf, 1, 1) <> 1) Then
                 MsgBox("Write flash error")
                 Labstate.BackColor = Color.Red
                 Exit Sub

@@ -103,6 +103,13 @@ Public Class ModbusPanelTests
                      Assert.Equal("Node ID,9", Row(form.ListViewComm.Items(0)))
                      Assert.Equal(Red, form.ListViewComm.Items(0).BackColor)
                  End Sub)
+        ' A baud index past the combo's list is shown as 0, which the combo can select.
+        WithForm(Sub(ui, form, device)
+                     form.btnUpLoad.PerformClick()
+                     SelectNode(form, "Communication Setting")
+                     SelectOnly(form.ListViewComm, 1)
+                     Assert.Equal("0", form.cmbComm.Text)
+                 End Sub, Sub(d) d.Settings(3) = 14)
     End Sub
 
     <Fact>

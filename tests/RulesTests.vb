@@ -43,7 +43,13 @@ Public Class RulesTests
                    Dim buf(400) As Byte
                    Assert.Equal(17, form.GetMapValue("181,1,2,1F,3" & vbCrLf & "12345678,0,0,8,4", buf))
                    Assert.Equal(New Byte() {2, &H81, 1, 0, 0, 1, 2, &H1F, 3, &H78, &H56, &H34, &H12, 0, 0, 8, 4}, buf.Take(17))
-                   Assert.Equal("0181, 1, 2, 31, 3" & vbCrLf & "12345678, 0, 0, 8, 4", form.MapValueToStr(buf(0), buf, 1))
+                   Assert.Equal("0181, 1, 2,1F, 3" & vbCrLf & "12345678, 0, 0,08, 4", form.MapValueToStr(buf(0), buf, 1))
+                   ' What is shown parses back to the same bytes, inner zero bytes of the id kept,
+                   ' and a trailing line break leaves no empty line.
+                   Dim row As Byte() = {1, &H81, 0, 1, 0, 1, 2, &H1F, 3}
+                   Assert.Equal("010081, 1, 2,1F, 3", form.MapValueToStr(1, row, 1))
+                   Assert.Equal(9, form.GetMapValue(form.MapValueToStr(1, row, 1) & vbCrLf, buf))
+                   Assert.Equal(row, buf.Take(9))
                    Assert.Equal(0, form.GetMapValue("181,1,2,1F", buf))
                    Assert.Equal(0, form.GetMapValue(String.Join(vbLf, Enumerable.Repeat("181,1,2,1F,3", 33)), buf))
                    Assert.Equal(0, form.GetMapValue("18X,1,2,1F,3", buf))
@@ -57,7 +63,11 @@ Public Class RulesTests
                    Dim buf(400) As Byte
                    Assert.Equal(12, form.GetMapValue2("12345678,1,0,1A3,8,1,1000", buf))
                    Assert.Equal(New Byte() {1, &H78, &H56, &H34, &H12, 1, 0, &HA3, 8, 1, &HE8, 3}, buf.Take(12))
-                   Assert.Equal("12345678, 1, 0, 163, 8, 1, 1000", form.MapValueToStr2(buf(0), buf, 1))
+                   Assert.Equal("12345678, 1, 0,1A3, 8, 1, 1000", form.MapValueToStr2(buf(0), buf, 1))
+                   Dim row As Byte() = {1, &H78, 0, &H34, &H12, 1, 0, &H30, 8, 1, &HE8, 3}
+                   Assert.Equal("12340078, 1, 0,130, 8, 1, 1000", form.MapValueToStr2(1, row, 1))
+                   Assert.Equal(12, form.GetMapValue2(form.MapValueToStr2(1, row, 1) & vbCrLf, buf))
+                   Assert.Equal(row, buf.Take(12))
                    Assert.Equal(0, form.GetMapValue2("12345678,1,0,1A3,8,1", buf))
                    Assert.Equal(0, form.GetMapValue2(String.Join(vbLf, Enumerable.Repeat("201,0,0,130,8,0,0", 33)), buf))
                    Assert.Equal(0, form.GetMapValue2("1234567X,1,0,1A3,8,1,1000", buf))

@@ -20,13 +20,17 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
-    Public Sub J18_DeviceThatStopsAnsweringFailsTheUpdate()
+    Public Sub J18_DeviceThatStopsAnsweringOrAnImageTooLargeFailsTheUpdate()
         WithForm(Sub(ui, form, device)
+                     form.btnDownApp.PerformClick()
+                     ui.Files.Enqueue(TempFile(".bin", bytes:=Image(41000)))
+                     form.btnOpenFile.PerformClick()
+                     Assert.Equal({"down app fault"}, ui.Messages)
                      form.btnDownApp.PerformClick()
                      device.Mute = True
                      ui.Files.Enqueue(TempFile(".bin", bytes:=Image(300)))
                      form.btnOpenFile.PerformClick()
-                     Assert.Equal({"down Device app Fault!", "down app fault"}, ui.Messages)
+                     Assert.Equal({"down app fault", "down Device app Fault!", "down app fault"}, ui.Messages)
                      Assert.Equal(-1, device.AppLength)
                  End Sub, Sub(d) d.Mode = 1)
     End Sub
@@ -60,19 +64,31 @@ Public Class UpdateTests
                      Assert.Equal(New UInteger() {9, &H1B, 5, 500000}, {device.Settings(3), device.Settings(4), device.Settings(5), device.Settings(6)})
                      Assert.Equal({New Byte() {&H81, 1, 0, 0, 1, 2, &H1F, 3}}, device.ReceiveRows)
                      Assert.Equal({New Byte() {&H78, &H56, &H34, &H12, 1, 0, &HA3, 8, 1, &HE8, 3}}, device.TransmitRows)
-                     form.btnReadRec.PerformClick()
-                     Assert.Equal("0181, 1, 2, 31, 3", form.txtRecMap.Text)
+                     ' After the upload's acknowledgement, a reply that comes late is still waited
+                     ' for: the device answers only the same request made half a second later.
+                     form.btnUpLoad.PerformClick()
+                     device.Mute = True
+                     Using late As New Threading.Timer(
+                         Sub(state)
+                             device.Mute = False
+                             Using line As New IO.FileStream(Environment.GetEnvironmentVariable("COM1"), IO.FileMode.Open, IO.FileAccess.Write, IO.FileShare.ReadWrite, 1)
+                                 line.Write(Text.Encoding.ASCII.GetBytes("CONFIG_GET" & ChrW(0) & ChrW(0) & ChrW(2)), 0, 13)
+                             End Using
+                         End Sub, Nothing, 500, Threading.Timeout.Infinite)
+                         form.btnReadRec.PerformClick()
+                     End Using
+                     Assert.Equal("0181, 1, 2,1F, 3", form.txtRecMap.Text)
                      form.btnReadSend.PerformClick()
-                     Assert.Equal("12345678, 1, 0, 163, 8, 1, 1000", form.txtRecMap.Text)
+                     Assert.Equal("12345678, 1, 0,1A3, 8, 1, 1000", form.txtRecMap.Text)
                      ui.Files.Enqueue(TempFile(".map", "181,1,2,1F,3" & vbCrLf & "182,0,0,20,4"))
                      form.btnOpen1.PerformClick()
-                     Assert.Equal("0181, 1, 2, 31, 3" & vbCrLf & "0182, 0, 0, 32, 4", form.txtRecMap.Text)
+                     Assert.Equal("0181, 1, 2,1F, 3" & vbCrLf & "0182, 0, 0,20, 4", form.txtRecMap.Text)
                      ui.Files.Enqueue(TempFile(".map", "201,0,0,130,8,0,1000"))
                      form.btnOpen2.PerformClick()
-                     Assert.Equal("0201, 0, 0, 48, 8, 0, 1000", form.txtRecMap.Text)
+                     Assert.Equal("0201, 0, 0,130, 8, 0, 1000", form.txtRecMap.Text)
                      ui.Files.Enqueue(TempFile(".map", "201,0,0"))
                      form.btnOpen1.PerformClick()
-                     Assert.Equal({"读取数据错误!"}, ui.Messages)
+                     Assert.Equal({"UpLoad Data Success!", "读取数据错误!"}, ui.Messages)
                  End Sub)
     End Sub
 
@@ -81,10 +97,14 @@ Public Class UpdateTests
         WithForm(Sub(ui, form, device)
                      Dim bin As Byte() = Image(200)
                      form.Button2.Visible = True
+                     ' An image too large for the buffer is not sent.
+                     ui.Files.Enqueue(TempFile(".bin", bytes:=Image(41000)))
+                     form.Button2.PerformClick()
+                     Assert.Equal(-1, device.Stm32Length)
                      ui.Files.Enqueue(TempFile(".bin", bytes:=bin))
                      form.Button2.PerformClick()
                      ' The port is already open from the connect on load.
-                     Assert.Equal({"打开 COM1口失败", SN}, ui.Messages)
+                     Assert.Equal({"打开 COM1口失败", "打开 COM1口失败", SN}, ui.Messages)
                      Assert.Equal(100, form.ProgressBar1.Value)
                      Assert.Equal(200, device.Stm32Length)
                      Assert.Equal(bin, device.Stm32Image)
@@ -96,7 +116,8 @@ Public Class UpdateTests
     Public Sub J22_RomBootloaderWritesPagesAndJumps()
         WithForm(Sub(ui, form, device)
                      Assert.Equal({"连接设备失败"}, ui.Messages)
-                     Dim bin As Byte() = Image(700)
+                     ' Past 64 KB, so pages from 256 on carry their index's high byte too.
+                     Dim bin As Byte() = Image(65800)
                      form.Panel6.Visible = True
                      form.btnOpenCom.PerformClick()
                      Assert.Equal("Connect ok", form.Labstate.Text)
@@ -106,13 +127,35 @@ Public Class UpdateTests
                      form.btnWriteHEX.PerformClick()
                      Assert.StartsWith("Total time: ", form.Labstate.Text)
                      Assert.True(device.Erased)
-                     Assert.Equal(bin.Concat(Enumerable.Repeat(CByte(&HFF), 1024 - 700)), device.Flash.Take(1024))
+                     Assert.Equal(bin.Concat(Enumerable.Repeat(CByte(&HFF), 66048 - 65800)), device.Flash.Take(66048))
                      Assert.Equal(0, device.GoAddress)
                      form.btnUnReadProtect.PerformClick()
                      Assert.Equal({"un read ok", "False"}, {form.Labstate.Text, device.ReadProtected.ToString()})
                      form.btnSetReadProtect.PerformClick()
                      Assert.Equal({"set read ok", "True"}, {form.Labstate.Text, device.ReadProtected.ToString()})
                      Assert.Equal({"连接设备失败"}, ui.Messages)
+                 End Sub, Sub(d) d.Bootloader = True)
+    End Sub
+
+    <Fact>
+    Public Sub J22_PageThatIsNotAnsweredStopsTheWrite()
+        WithForm(Sub(ui, form, device)
+                     form.Panel6.Visible = True
+                     form.btnOpenCom.PerformClick()
+                     ui.Files.Enqueue(TempFile(".bin", bytes:=Image(1000)))
+                     form.btnOpenHex.PerformClick()
+                     ' The device falls silent once the flash is erased.
+                     Dim watch As New Threading.Thread(Sub()
+                                                           While Not device.Erased
+                                                               Threading.Thread.Sleep(1)
+                                                           End While
+                                                           device.Mute = True
+                                                       End Sub)
+                     watch.Start()
+                     form.btnWriteHEX.PerformClick()
+                     watch.Join()
+                     Assert.Equal("Write flash error", ui.Messages.Last())
+                     Assert.Equal(Drawing.Color.Red, form.Labstate.BackColor)
                  End Sub, Sub(d) d.Bootloader = True)
     End Sub
 End Class

@@ -43,7 +43,7 @@ Public Class Device
     Public Stm32Done As Boolean
 
     ' ROM bootloader: flash from 0x08000000, and what it was told to do.
-    Public ReadOnly Flash(65535) As Byte
+    Public ReadOnly Flash(131071) As Byte
     Public Erased As Boolean
     Public GoAddress As Integer = -1
     Public ReadProtected As Boolean = True
