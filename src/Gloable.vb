@@ -51,10 +51,10 @@ Module Gloable
     Private Function ReadFromString(ByVal rStr As String, ByVal mItem As String, ByVal mContent As String) As String
         ' Space, LF, CR and tab are trimmed, so files with CRLF line ends still match after
         ' splitting on LF.
-        Dim rKongUtf8() As Char = {" ", Chr(10), Chr(13), Chr(9)}
+        Dim blankChars() As Char = {" ", Chr(10), Chr(13), Chr(9)}
         Dim aStr, rIni As String
         Dim bStr() As String  '一行，分 ＝ 两部分, 再分
-        Dim testStr As Integer
+        Dim sectionStart As Integer
         Dim rL As Integer
         rIni = rStr
         ' The section and key are searched case-insensitively. Values are cut from the original
@@ -63,12 +63,12 @@ Module Gloable
         mItem = mItem.ToUpper()
         mContent = mContent.ToUpper()
         '[]定为Item
-        testStr = rStr.IndexOf("[" + mItem + "]")
-        If testStr >= 0 Then
-            aStr = rIni.Substring(testStr)
+        sectionStart = rStr.IndexOf("[" + mItem + "]")
+        If sectionStart >= 0 Then
+            aStr = rIni.Substring(sectionStart)
             bStr = aStr.Split(vbLf)
             For rL = 1 To UBound(bStr)
-                bStr(rL) = bStr(rL).Trim(rKongUtf8)
+                bStr(rL) = bStr(rL).Trim(blankChars)
                 If bStr(rL).StartsWith("[") Then
                     Return ("")
                 End If
@@ -166,10 +166,10 @@ Module Gloable
     ''' sits in bytes 7 and 8. mLen-3 must fit in a Byte.
     ''' </summary>
     Public Function CHKPage(ByVal mbuf() As Byte, ByVal mLen As Integer) As Integer
-        Dim crc8 As UInt16
-        crc8 = CRC16(mbuf, mLen - 3)
+        Dim crc As UInt16
+        crc = CRC16(mbuf, mLen - 3)
         If mbuf(0) = 1 And mbuf(mLen - 1) = &H1B Then
-            If mbuf(mLen - 3) * 256 + mbuf(mLen - 2) = crc8 Then
+            If mbuf(mLen - 3) * 256 + mbuf(mLen - 2) = crc Then
                 Return 1
             Else
                 Return 0
