@@ -69,11 +69,11 @@ Partial Public Class frmModbusRtu
             With moRS232
 
                 .Port = mComNum
-                .BaudRate = Integer.Parse("57600")
-                .DataBit = Integer.Parse("8")
+                .BaudRate = 57600
+                .DataBit = 8
                 .StopBit = Rs232.DataStopBit.StopBit_1
                 .Parity = Rs232.DataParity.Parity_None
-                .Timeout = Integer.Parse("100")
+                .Timeout = 100
             End With
 
 
@@ -156,7 +156,6 @@ Partial Public Class frmModbusRtu
     ''' </summary>
     Private Function SendData(ByVal sendBytes() As Byte, ByVal mStart As Integer, ByVal mLen As Integer) As Boolean
         Dim icnt As Integer
-        Dim j As Integer
 
         If moRS232.IsOpen Then
             ReDim sendTmp(mLen - 1)
@@ -176,12 +175,8 @@ Partial Public Class frmModbusRtu
     ''' </summary>
     Private Sub GetIP()
         Dim mBuf(100) As Byte
-        Dim crcValue, recCrc As Integer
-        Dim icnt As New Int16
-        Dim ipmallStart As New Long
-        Dim ipaddrstart As New Long
-        Dim dataLen As New Int16
-        Dim start, tmpStart As Date
+        Dim icnt As Int16
+        Dim start As Date
         Dim mSpan As TimeSpan
         mBuf(0) = Asc("C")
         mBuf(1) = Asc("O")
@@ -206,8 +201,7 @@ Partial Public Class frmModbusRtu
             ' unless it starts with CONFIG_ACK.
             Thread.Sleep(9)
             Application.DoEvents()
-            tmpStart = Now
-            mSpan = tmpStart - start
+            mSpan = Now - start
             If RecOK = True Then
                 Exit Do
 
@@ -223,18 +217,15 @@ Partial Public Class frmModbusRtu
             tempStr &= Chr(readBuffer(icnt))
         Next icnt
         Dim vInt, code As Integer
-        Dim mMode, re As String
         Dim sip, smask, sgateway As String
         Dim vBaud As Long
         vInt = 0
-        mMode = ""
-        re = ""
         sip = ""
         smask = ""
         sgateway = ""
         vBaud = 0
         If tempStr = "CONFIG_ACK" Then
-            Dim j, k, m, n As Integer
+            Dim j, k As Integer
             ' Byte 12 of the reply carries the selector of the request.
             Select Case readBuffer(12)
                 Case 1
@@ -312,7 +303,7 @@ Partial Public Class frmModbusRtu
     ''' <summary>
     ''' mTcp must exist before any read handler times out, because the timeout closes its socket.
     ''' </summary>
-    Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmModbusRtu_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         PanelFirst.Dock = DockStyle.Fill
         mTcp = New TcpClient
         Panel12.Dock = DockStyle.Fill
@@ -328,11 +319,8 @@ Partial Public Class frmModbusRtu
     ''' </summary>
     Private Sub btnSetBase_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSetBase.Click
         Dim mBuf(200) As Byte
-        Dim crcValue As Integer
-        Dim icnt As New Int16
-        Dim ipmallStart As New Long
-        Dim ipaddrstart As New Long
-        Dim dataLen As New Int16
+        Dim icnt As Int16
+        Dim dataLen As Int16
         Dim ipstr() As String
         Dim canbaud As UInt32
         mBuf(0) = Asc("C")
@@ -395,11 +383,6 @@ Partial Public Class frmModbusRtu
     ''' </summary>
     Private Sub btnSetRec_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSetRec.Click
         Dim mBuf(404) As Byte
-        Dim crcValue As Integer
-        Dim icnt As New Int16
-        Dim ipmallStart As New Long
-        Dim ipaddrstart As New Long
-        Dim dataLen As New Int16
         mBuf(0) = Asc("C")
         mBuf(1) = Asc("O")
         mBuf(2) = Asc("N")
@@ -413,9 +396,7 @@ Partial Public Class frmModbusRtu
         mBuf(10) = 0
         mBuf(11) = 0
         mBuf(12) = 2
-        Dim len As Integer
-        len = 0
-        len = GetMapValue(txtRecMap.Text, mBuf, 13)
+        Dim len As Integer = GetMapValue(txtRecMap.Text, mBuf, 13)
         If len = 0 Then
             MsgBox("读取数据错误!")
             Exit Sub
@@ -428,11 +409,6 @@ Partial Public Class frmModbusRtu
     ''' </summary>
     Private Sub btnSetSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSetSend.Click
         Dim mBuf(404) As Byte
-        Dim crcValue As Integer
-        Dim icnt As New Int16
-        Dim ipmallStart As New Long
-        Dim ipaddrstart As New Long
-        Dim dataLen As New Int16
         mBuf(0) = Asc("C")
         mBuf(1) = Asc("O")
         mBuf(2) = Asc("N")
@@ -446,9 +422,7 @@ Partial Public Class frmModbusRtu
         mBuf(10) = 0
         mBuf(11) = 0
         mBuf(12) = 3
-        Dim len As Integer
-        len = 0
-        len = GetMapValue2(txtRecMap.Text, mBuf, 13)
+        Dim len As Integer = GetMapValue2(txtRecMap.Text, mBuf, 13)
         If len = 0 Then
             MsgBox("读取数据错误!")
             Exit Sub
@@ -462,12 +436,8 @@ Partial Public Class frmModbusRtu
     ''' </summary>
     Private Sub btnReadRec_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReadRec.Click
         Dim mBuf(100) As Byte
-        Dim crcValue, recCrc As Integer
-        Dim icnt As New Int16
-        Dim ipmallStart As New Long
-        Dim ipaddrstart As New Long
-        Dim dataLen As New Int16
-        Dim start, tmpStart As Date
+        Dim icnt As Int16
+        Dim start As Date
         Dim mSpan As TimeSpan
         mBuf(0) = Asc("C")
         mBuf(1) = Asc("O")
@@ -490,8 +460,7 @@ Partial Public Class frmModbusRtu
         Do
             Thread.Sleep(9)
             Application.DoEvents()
-            tmpStart = Now
-            mSpan = tmpStart - start
+            mSpan = Now - start
             If RecOK = True Then
                 Exit Do
 
@@ -507,18 +476,16 @@ Partial Public Class frmModbusRtu
             tempStr &= Chr(readBuffer(icnt))
         Next icnt
         Dim vInt, code As Integer
-        Dim mMode, re As String
         Dim sip, smask, sgateway As String
         Dim vBaud As Long
         vInt = 0
-        mMode = ""
 
         sip = ""
         smask = ""
         sgateway = ""
         vBaud = 0
         If tempStr = "CONFIG_ACK" Then
-            Dim j, k, m, n As Integer
+            Dim j, k As Integer
             Select Case readBuffer(12)
                 Case 1
 
@@ -622,12 +589,8 @@ Partial Public Class frmModbusRtu
     ''' </summary>
     Private Sub btnReadSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReadSend.Click
         Dim mBuf(100) As Byte
-        Dim crcValue, recCrc As Integer
-        Dim icnt As New Int16
-        Dim ipmallStart As New Long
-        Dim ipaddrstart As New Long
-        Dim dataLen As New Int16
-        Dim start, tmpStart As Date
+        Dim icnt As Int16
+        Dim start As Date
         Dim mSpan As TimeSpan
         mBuf(0) = Asc("C")
         mBuf(1) = Asc("O")
@@ -650,8 +613,7 @@ Partial Public Class frmModbusRtu
         Do
             Thread.Sleep(9)
             Application.DoEvents()
-            tmpStart = Now
-            mSpan = tmpStart - start
+            mSpan = Now - start
             If RecOK = True Then
                 Exit Do
 
@@ -667,18 +629,16 @@ Partial Public Class frmModbusRtu
             tempStr &= Chr(readBuffer(icnt))
         Next icnt
         Dim vInt, code As Integer
-        Dim mMode, re As String
         Dim sip, smask, sgateway As String
         Dim vBaud As Long
         vInt = 0
-        mMode = ""
 
         sip = ""
         smask = ""
         sgateway = ""
         vBaud = 0
         If tempStr = "CONFIG_ACK" Then
-            Dim j, k, m, n As Integer
+            Dim j, k As Integer
             Select Case readBuffer(12)
                 Case 1
 
@@ -727,7 +687,7 @@ Partial Public Class frmModbusRtu
         End If
     End Sub
 
-    Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen1.Click
+    Private Sub btnOpen1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen1.Click
         OpenFileDialog1.InitialDirectory = Application.StartupPath
         OpenFileDialog1.Filter = "All files (*.*)|*.*"
         OpenFileDialog1.FilterIndex = 2
@@ -775,14 +735,13 @@ Partial Public Class frmModbusRtu
 
     Public Function ReadFile(ByVal mfile As String) As String
         Dim source As StreamReader
-        Dim Str As String
-        Str = ""
-        source = New StreamReader(labFileName.Text)
+        Dim content As String
+        source = New StreamReader(mfile)
 
-        Str = source.ReadToEnd()
+        content = source.ReadToEnd()
         source.Close()
 
-        Return Str
+        Return content
     End Function
     ''' <summary>
     ''' Parses map text into bytes. Lines are split on LF and a trailing CR is stripped; each row
