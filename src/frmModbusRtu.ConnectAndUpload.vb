@@ -8,105 +8,93 @@ Imports System.Threading
 Partial Public Class frmModbusRtu
     Inherits System.Windows.Forms.Form
 
-    ' Methods
     Public Function GetMapValue2(ByVal strTemp As String, ByRef mBuf As Byte(), Optional ByVal start As Short = 0) As Object
         ' Packs one text line per record into mBuf: a count byte, then 11 bytes per record.
         ' Returns the bytes written (1 + 11 * lines, e.g. 23 for two lines), or 0 on any bad line.
-        Dim num4 As Integer
-        Dim num7 As Integer = start
+        Dim icnt As Integer
+        Dim i As Integer = start
         ' Line breaks at the end are dropped, so a trailing line feed leaves no empty line.
-        Dim str As String = strTemp.TrimEnd(ControlChars.Cr, ControlChars.Lf)
-        Dim delimiter As Char() = New Char(0) {}
-        delimiter(0) = ControlChars.Lf
-        Dim strArray As String() = str.Split(delimiter)
-        Dim num As Integer = strArray.Length
-        Dim array As String()
+        Dim secLine As String() = strTemp.TrimEnd(ControlChars.Cr, ControlChars.Lf).Split(ControlChars.Lf)
+        Dim mLen As Integer = secLine.Length
+        Dim sstr As String()
         ' At most 32 records are accepted. mBuf needs 1 + 32 * 11 = 353 bytes from start for a
         ' full table.
-        If (strArray.Length > 32) Then
+        If secLine.Length > 32 Then
             Return 0
         End If
         ' The line count is written before any line is checked, so mBuf(start) is already changed
         ' when a later check returns 0.
-        mBuf(num7) = CByte(strArray.Length)
+        mBuf(i) = secLine.Length
         Try
-            Dim num5 As Integer = (strArray.Length - 1)
-            num4 = 0
-            Do While (num4 <= num5)
+            For icnt = 0 To secLine.Length - 1
                 ' An empty line between records throws on this Substring, and the Catch turns the
                 ' whole call into 0.
-                If (strArray(num4).Substring((strArray(num4).Length - 1)) = vbCr) Then
-                    strArray(num4) = strArray(num4).Substring(0, (strArray(num4).Length - 1))
+                If secLine(icnt).Substring(secLine(icnt).Length - 1) = vbCr Then
+                    secLine(icnt) = secLine(icnt).Substring(0, secLine(icnt).Length - 1)
                 End If
-                num4 += 1
-            Loop
-            num7 = (num7 + 1)
-            Dim num6 As Integer = (num - 1)
-            num4 = 0
-            Do While (num4 <= num6)
+            Next
+            i += 1
+            For icnt = 0 To mLen - 1
                 ' Each line must be longer than 10 characters and split into exactly 7 comma
                 ' fields. Anything else rejects the whole text.
-                If (strArray(num4).Length > 10) Then
-                    delimiter = New Char(0) {}
-                    delimiter(0) = ","c
-                    array = strArray(num4).Split(delimiter)
-                    If (array.Length = 7) Then
-                        Dim num2 As UInteger
+                If secLine(icnt).Length > 10 Then
+                    sstr = secLine(icnt).Split(","c)
+                    If sstr.Length = 7 Then
+                        Dim srcport As UInteger
                         ' The ID is hex text stored low byte first, e.g. "12345678" gives 78 56 34
                         ' 12. Text that is not hex throws and yields 0.
-                        num2 = Convert.ToUInt32(array(0), 16)
-                        mBuf(num7) = CByte((num2 Mod &H100))
-                        num7 += 1
-                        num2 = (num2 \ &H100)
-                        mBuf(num7) = CByte((num2 Mod &H100))
-                        num7 += 1
-                        num2 = (num2 \ &H100)
-                        mBuf(num7) = CByte((num2 Mod &H100))
-                        num7 += 1
-                        num2 = (num2 \ &H100)
-                        mBuf(num7) = CByte((num2 Mod &H100))
-                        num7 += 1
+                        srcport = Convert.ToUInt32(sstr(0), 16)
+                        mBuf(i) = srcport Mod &H100
+                        i += 1
+                        srcport = srcport \ &H100
+                        mBuf(i) = srcport Mod &H100
+                        i += 1
+                        srcport = srcport \ &H100
+                        mBuf(i) = srcport Mod &H100
+                        i += 1
+                        srcport = srcport \ &H100
+                        mBuf(i) = srcport Mod &H100
+                        i += 1
                         ' Val reads the leading number and gives 0 for text that does not start
                         ' with one. Only the low byte is kept, e.g. 300 gives 44.
-                        num2 = CUInt(Val(array(1)))
-                        mBuf(num7) = CByte((num2 Mod &H100))
-                        num7 += 1
-                        num2 = CUInt(Val(array(2)))
-                        mBuf(num7) = CByte((num2 Mod &H100))
-                        num7 += 1
+                        srcport = Val(sstr(1))
+                        mBuf(i) = srcport Mod &H100
+                        i += 1
+                        srcport = Val(sstr(2))
+                        mBuf(i) = srcport Mod &H100
+                        i += 1
                         ' The text form of this field is "1" followed by two hex digits, as
                         ' MapValueToSend and MapValueToStr2 write it. Only the low byte is
                         ' stored, e.g. "1A3" is 0x1A3, minus 256 is 0xA3.
-                        num2 = Convert.ToUInt16(array(3), 16)
-                        num2 -= 256
-                        mBuf(num7) = CByte((num2 Mod &H100))
-                        num7 += 1
-                        num2 = CUInt(Val(array(4)))
-                        mBuf(num7) = CByte((num2 Mod &H100))
-                        num7 += 1
-                        num2 = CUInt(Val(array(5)))
-                        mBuf(num7) = CByte((num2 Mod &H100))
-                        num7 += 1
+                        srcport = Convert.ToUInt16(sstr(3), 16)
+                        srcport -= 256
+                        mBuf(i) = srcport Mod &H100
+                        i += 1
+                        srcport = Val(sstr(4))
+                        mBuf(i) = srcport Mod &H100
+                        i += 1
+                        srcport = Val(sstr(5))
+                        mBuf(i) = srcport Mod &H100
+                        i += 1
                         ' The last field is 16 bits, low byte first, e.g. 1000 gives E8 03. Bits
                         ' above 16 are dropped.
-                        num2 = CUInt(Val(array(6)))
-                        mBuf(num7) = CByte((num2 Mod &H100))
-                        num7 += 1
-                        num2 = (num2 \ &H100)
-                        mBuf(num7) = CByte((num2 Mod &H100))
-                        num7 += 1
+                        srcport = Val(sstr(6))
+                        mBuf(i) = srcport Mod &H100
+                        i += 1
+                        srcport = srcport \ &H100
+                        mBuf(i) = srcport Mod &H100
+                        i += 1
                     Else
                         Return 0
                     End If
                 Else
                     Return 0
                 End If
-                num4 += 1
-            Loop
-        Catch exception As Exception
+            Next
+        Catch ex As Exception
             Return 0
         End Try
-        Return (num7 - start)
+        Return i - start
     End Function
 
     ''' <summary>
@@ -114,51 +102,49 @@ Partial Public Class frmModbusRtu
     ''' count byte.
     ''' </summary>
     Public Function MapValueToStr2(ByVal mLen As Integer, ByVal rbuf As Byte(), ByVal start As Short) As String
-        Dim aTyte As String = ""
-        Dim pos As Integer = start
-        Dim hexText As String = ""
-        Dim num2 As Integer = (mLen - 1)
-        Dim num As Integer = 0
-        Do While (num <= num2)
+        Dim strTemp As String = ""
+        Dim icnt As Integer = start
+        Dim strTmp As String = ""
+        Dim i As Integer
+        For i = 0 To mLen - 1
             ' Of the top three ID bytes, the leading ones whose hex text is "00" are left out. The
             ' lowest byte is always printed.
-            hexText = myHex(rbuf(pos + 3))
-            If (hexText <> "00") Then
-                aTyte = (aTyte & hexText)
+            strTmp = myHex(rbuf(icnt + 3))
+            If strTmp <> "00" Then
+                strTemp &= strTmp
             End If
-            hexText = myHex(rbuf(pos + 2))
-            If (hexText <> "00") Or (rbuf(pos + 3) <> 0) Then
-                aTyte = (aTyte & hexText)
+            strTmp = myHex(rbuf(icnt + 2))
+            If strTmp <> "00" Or rbuf(icnt + 3) <> 0 Then
+                strTemp &= strTmp
             End If
-            hexText = myHex(rbuf(pos + 1))
-            If (hexText <> "00") Or (rbuf(pos + 3) <> 0) Or (rbuf(pos + 2) <> 0) Then
-                aTyte = (aTyte & hexText)
+            strTmp = myHex(rbuf(icnt + 1))
+            If strTmp <> "00" Or rbuf(icnt + 3) <> 0 Or rbuf(icnt + 2) <> 0 Then
+                strTemp &= strTmp
             End If
-            aTyte = (aTyte & myHex(rbuf(pos)) & ",")
-            pos += 4
+            strTemp &= myHex(rbuf(icnt)) & ","
+            icnt += 4
             ' Str puts a leading space before non-negative numbers. Val in GetMapValue2 skips it.
-            aTyte = (aTyte & Str(rbuf(pos)) & ",")
-            pos += 1
-            aTyte = (aTyte & Str(rbuf(pos)) & ",")
-            pos += 1
+            strTemp &= Str(rbuf(icnt)) & ","
+            icnt += 1
+            strTemp &= Str(rbuf(icnt)) & ","
+            icnt += 1
             ' The address in the "1" and two hex digits form that GetMapValue2 reads.
-            aTyte = (aTyte & "1" & myHex(rbuf(pos)) & ",")
-            pos += 1
-            aTyte = (aTyte & Str(rbuf(pos)) & ",")
-            pos += 1
-            aTyte = (aTyte & Str(rbuf(pos)) & ",")
-            pos += 1
+            strTemp &= "1" & myHex(rbuf(icnt)) & ","
+            icnt += 1
+            strTemp &= Str(rbuf(icnt)) & ","
+            icnt += 1
+            strTemp &= Str(rbuf(icnt)) & ","
+            icnt += 1
             ' Last two bytes, low byte first, e.g. E8 03 is 1000.
-            aTyte = (aTyte & Str(((rbuf((pos + 1)) * 256) + rbuf(pos))))
+            strTemp &= Str(rbuf(icnt + 1) * 256 + rbuf(icnt))
             ' No line break follows the last record, so splitting on line feeds gives exactly mLen
             ' lines and no empty one.
-            If (num < (mLen - 1)) Then
-                aTyte = (aTyte & vbCrLf)
+            If i < mLen - 1 Then
+                strTemp &= vbCrLf
             End If
-            pos += 2
-            num += 1
-        Loop
-        Return aTyte
+            icnt += 2
+        Next
+        Return strTemp
     End Function
     ''' <summary>
     ''' doWithUpload fills these rows by index 0 to 5, so their order must stay as is. The texts are
@@ -264,7 +250,7 @@ Partial Public Class frmModbusRtu
         Dim bMode, bVer As Byte
         If Connect(mComNum) Then
             '--------------------------------------------------get device version and mode
-            bMode = CByte(getMode())
+            bMode = getMode()
             ' A mode of 0 (timeout) or any value other than 1 or 2 leaves every panel as it was.
             If bMode = 1 Then
                 PanelFirst.Visible = True
@@ -272,9 +258,9 @@ Partial Public Class frmModbusRtu
             End If
 
             If bMode = 2 Then
-                bVer = CByte(getVer())
+                bVer = getVer()
                 If bVer = 1 Then
-                    If (ReadOldVer()) = True Then
+                    If ReadOldVer() = True Then
                         PanelCMB232.Visible = True
                         TabControl1.Enabled = True
                         btnDefault.Enabled = True
@@ -296,7 +282,7 @@ Partial Public Class frmModbusRtu
                     PanelFirst.Visible = False
                     PanelModbus.Dock = DockStyle.Fill
                     isConnect = True
-                    ' btnConnect_Click_1 clears the tree first, so key "1" is unique when it is
+                    ' btnConnect_Click clears the tree first, so key "1" is unique when it is
                     ' looked up on the next line.
                     TreeViewDevices.Nodes.Add("1", mdeviceSn, 1, 1)
                     ' These texts must match the Select Case strings in
@@ -313,7 +299,7 @@ Partial Public Class frmModbusRtu
         End If
     End Sub
 
-    Private Sub btnConnect_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click
+    Private Sub btnConnect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConnect.Click
         TreeViewDevices.Nodes.Clear()
         My.Forms.dlgConnect.cmbDeviceType.SelectedIndex = 0
         If My.Forms.dlgConnect.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
@@ -362,7 +348,7 @@ Partial Public Class frmModbusRtu
 
     End Sub
 
-    Private Sub Panel13_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles panelComm.Paint
+    Private Sub panelComm_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles panelComm.Paint
 
     End Sub
 
@@ -434,16 +420,16 @@ Partial Public Class frmModbusRtu
         Dim intervalTime As System.TimeSpan
         Dim lastTime As DateTime
 
-        dataAll(0) = 67
-        dataAll(1) = 79
-        dataAll(2) = 78
-        dataAll(3) = 70
-        dataAll(4) = 73
-        dataAll(5) = 71
-        dataAll(6) = 95
-        dataAll(7) = 71
-        dataAll(8) = 69
-        dataAll(9) = 84
+        dataAll(0) = Asc("C")
+        dataAll(1) = Asc("O")
+        dataAll(2) = Asc("N")
+        dataAll(3) = Asc("F")
+        dataAll(4) = Asc("I")
+        dataAll(5) = Asc("G")
+        dataAll(6) = Asc("_")
+        dataAll(7) = Asc("G")
+        dataAll(8) = Asc("E")
+        dataAll(9) = Asc("T")
         dataAll(10) = 0
         dataAll(11) = 0
         dataAll(12) = com
@@ -484,10 +470,10 @@ Partial Public Class frmModbusRtu
     End Sub
 
     Public Sub doWithUpload()
-        Dim strFlag, strTemp, tempStr, tempStr1 As String
+        Dim strFlag As String
         Dim i As Int16
         Dim begin, len As Integer
-        Dim tempNUm, tempNUm1 As Integer
+        Dim code, fieldId As Integer
         Dim tempValue As Long
         Dim tempValue1 As Long
         strFlag = ""
@@ -496,9 +482,6 @@ Partial Public Class frmModbusRtu
             strFlag = strFlag & Chr(readBuffer(i))
         Next i
         begin = 0
-        tempStr = ""
-        tempStr1 = ""
-        strTemp = ""
         tempValue = 0
         If strFlag = "CONFIG_ACK" Then
             Select Case readBuffer(12)
@@ -508,13 +491,13 @@ Partial Public Class frmModbusRtu
                     Do While True
                         ' Incremented before each read, so the first byte examined is 14.
                         begin += 1
-                        tempNUm = readBuffer(begin)
+                        code = readBuffer(begin)
                         ' Bytes other than 0x05 are skipped one at a time. After a marker, the
                         ' next byte picks the item and the following four bytes are its value.
-                        If tempNUm = &H5 Then
+                        If code = &H5 Then
                             begin += 1
-                            tempNUm1 = readBuffer(begin)
-                            Select Case tempNUm1
+                            fieldId = readBuffer(begin)
+                            Select Case fieldId
                                 Case &H3
                                     begin += 1
                                     ' Four bytes, low byte first, e.g. 07 00 00 00 is 7. begin is
@@ -601,101 +584,96 @@ Partial Public Class frmModbusRtu
     ''' cell text, or "" when mLen is 0 or less.
     ''' </summary>
     Public Function MapValueToRec(ByVal mLen As Integer, ByVal rbuf As Byte(), ByVal start As Short) As String
-        Dim aTyte As String = ""
+        Dim cellText As String = ""
         Dim pos As Integer = start
         Dim hexText As String = ""
         ListViewRec.Items.Clear()
-        Dim num2 As Integer = (mLen - 1)
-        Dim num As Integer = 0
-        Do While (num <= num2)
-            ListViewRec.Items.Add((num + 1).ToString)
-            aTyte = ""
+        Dim i As Integer
+        For i = 0 To mLen - 1
+            ListViewRec.Items.Add((i + 1).ToString)
+            cellText = ""
             ' All four ID bytes are printed, high byte first, with no zero bytes dropped.
             hexText = myHex(rbuf(pos + 3))
-            aTyte = (aTyte & hexText)
+            cellText &= hexText
             hexText = myHex(rbuf(pos + 2))
-            aTyte = (aTyte & hexText)
+            cellText &= hexText
             hexText = myHex(rbuf(pos + 1))
-            aTyte = (aTyte & hexText)
-            aTyte = aTyte & myHex(rbuf(pos))
+            cellText &= hexText
+            cellText &= myHex(rbuf(pos))
             pos += 4
             ' Trim removes the leading space that Str adds.
-            ListViewRec.Items(num).SubItems.Add(Trim(aTyte))
+            ListViewRec.Items(i).SubItems.Add(Trim(cellText))
 
-            aTyte = Str(rbuf(pos))
-            ListViewRec.Items(num).SubItems.Add(Trim(aTyte))
-
-            pos += 1
-            aTyte = Str(rbuf(pos))
-            ListViewRec.Items(num).SubItems.Add(Trim(aTyte))
+            cellText = Str(rbuf(pos))
+            ListViewRec.Items(i).SubItems.Add(Trim(cellText))
 
             pos += 1
-            aTyte = myHex(rbuf(pos))
-            ListViewRec.Items(num).SubItems.Add(Trim(aTyte))
+            cellText = Str(rbuf(pos))
+            ListViewRec.Items(i).SubItems.Add(Trim(cellText))
 
             pos += 1
-            aTyte = Str(rbuf(pos))
-            ListViewRec.Items(num).SubItems.Add(Trim(aTyte))
+            cellText = myHex(rbuf(pos))
+            ListViewRec.Items(i).SubItems.Add(Trim(cellText))
 
             pos += 1
-            num += 1
+            cellText = Str(rbuf(pos))
+            ListViewRec.Items(i).SubItems.Add(Trim(cellText))
 
-        Loop
-        Return aTyte
+            pos += 1
+        Next
+        Return cellText
     End Function
     ''' <summary>
     ''' Fills ListViewSend with 11-byte records. This is the same layout GetMapValue2 packs.
     ''' </summary>
     Public Function MapValueToSend(ByVal mLen As Integer, ByVal rbuf As Byte(), ByVal start As Short) As String
-        Dim aTyte As String = ""
+        Dim cellText As String = ""
         Dim pos As Integer = start
         Dim hexText As String = ""
         ListViewSend.Items.Clear()
-        Dim num2 As Integer = (mLen - 1)
-        Dim num As Integer = 0
-        Do While (num <= num2)
-            ListViewSend.Items.Add((num + 1).ToString)
-            aTyte = ""
+        Dim i As Integer
+        For i = 0 To mLen - 1
+            ListViewSend.Items.Add((i + 1).ToString)
+            cellText = ""
             hexText = myHex(rbuf(pos + 3))
-            aTyte = (aTyte & hexText)
+            cellText &= hexText
             hexText = myHex(rbuf(pos + 2))
-            aTyte = (aTyte & hexText)
+            cellText &= hexText
             hexText = myHex(rbuf(pos + 1))
-            aTyte = (aTyte & hexText)
-            aTyte = aTyte & myHex(rbuf(pos))
+            cellText &= hexText
+            cellText &= myHex(rbuf(pos))
             pos += 4
-            ListViewSend.Items(num).SubItems.Add(Trim(aTyte))
+            ListViewSend.Items(i).SubItems.Add(Trim(cellText))
 
-            aTyte = Str(rbuf(pos))
-            ListViewSend.Items(num).SubItems.Add(Trim(aTyte))
+            cellText = Str(rbuf(pos))
+            ListViewSend.Items(i).SubItems.Add(Trim(cellText))
 
             pos += 1
-            aTyte = Str(rbuf(pos))
-            ListViewSend.Items(num).SubItems.Add(Trim(aTyte))
+            cellText = Str(rbuf(pos))
+            ListViewSend.Items(i).SubItems.Add(Trim(cellText))
 
             pos += 1
             ' The "1" prefix gives the three-digit form that GetMapValue2 parses back by
             ' subtracting 256.
-            aTyte = "1" & myHex(rbuf(pos))
-            ListViewSend.Items(num).SubItems.Add(Trim(aTyte))
+            cellText = "1" & myHex(rbuf(pos))
+            ListViewSend.Items(i).SubItems.Add(Trim(cellText))
 
             pos += 1
-            aTyte = Str(rbuf(pos))
-            ListViewSend.Items(num).SubItems.Add(Trim(aTyte))
+            cellText = Str(rbuf(pos))
+            ListViewSend.Items(i).SubItems.Add(Trim(cellText))
 
             pos += 1
-            aTyte = Str(rbuf(pos))
-            ListViewSend.Items(num).SubItems.Add(Trim(aTyte))
+            cellText = Str(rbuf(pos))
+            ListViewSend.Items(i).SubItems.Add(Trim(cellText))
 
             pos += 1
             ' 16 bits, low byte first, e.g. E8 03 is 1000.
-            aTyte = Str((rbuf((pos + 1)) * &H100) + rbuf(pos))
-            ListViewSend.Items(num).SubItems.Add(Trim(aTyte))
+            cellText = Str(rbuf(pos + 1) * &H100 + rbuf(pos))
+            ListViewSend.Items(i).SubItems.Add(Trim(cellText))
 
             pos += 2
-            num += 1
-        Loop
-        Return aTyte
+        Next
+        Return cellText
     End Function
 
     Private Sub ListViewSend_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ListViewSend.SelectedIndexChanged
