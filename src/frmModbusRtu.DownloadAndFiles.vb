@@ -225,17 +225,17 @@ Partial Public Class frmModbusRtu
     ''' </summary>
     Public Sub DownLoadCom()
         Dim SendBuffer(200) As Byte
-        Dim colorFlag As Byte
-        SendBuffer(0) = Convert.ToByte(Asc("C"))
-        SendBuffer(1) = Convert.ToByte(Asc("O"))
-        SendBuffer(2) = Convert.ToByte(Asc("N"))
-        SendBuffer(3) = Convert.ToByte(Asc("F"))
-        SendBuffer(4) = Convert.ToByte(Asc("I"))
-        SendBuffer(5) = Convert.ToByte(Asc("G"))
-        SendBuffer(6) = Convert.ToByte(Asc("_"))
-        SendBuffer(7) = Convert.ToByte(Asc("S"))
-        SendBuffer(8) = Convert.ToByte(Asc("E"))
-        SendBuffer(9) = Convert.ToByte(Asc("T"))
+        Dim serialFormat As Byte
+        SendBuffer(0) = Asc("C")
+        SendBuffer(1) = Asc("O")
+        SendBuffer(2) = Asc("N")
+        SendBuffer(3) = Asc("F")
+        SendBuffer(4) = Asc("I")
+        SendBuffer(5) = Asc("G")
+        SendBuffer(6) = Asc("_")
+        SendBuffer(7) = Asc("S")
+        SendBuffer(8) = Asc("E")
+        SendBuffer(9) = Asc("T")
         SendBuffer(10) = &H0
         SendBuffer(11) = &H0
         SendBuffer(12) = &H1
@@ -243,7 +243,7 @@ Partial Public Class frmModbusRtu
 
         Dim NODE_ADD As UInt32
 
-        Dim Boudrate As UInt32
+        Dim Baudrate As UInt32
         Dim i As Integer
         Dim index As Short = 0
 
@@ -253,54 +253,54 @@ Partial Public Class frmModbusRtu
         SendBuffer(index + 2) = 3
         ' Val turns empty or non-numeric text into 0. A negative number cannot be stored in the
         ' UInt32 and raises an overflow error.
-        Boudrate = Val(ListViewComm.Items(1).SubItems(1).Text)
+        Baudrate = Val(ListViewComm.Items(1).SubItems(1).Text)
 
         For i = 0 To 3
-            ' Each value goes out low byte first in four bytes, so a serial baud of 9600 (0x2580)
-            ' becomes 0x80, 0x25, 0x00, 0x00.
-            SendBuffer(index + 3 + i) = (Boudrate \ (256 ^ i)) Mod 256
+            ' Each value goes out low byte first in four bytes, so a value of 9600 (0x2580) becomes
+            ' 0x80, 0x25, 0x00, 0x00.
+            SendBuffer(index + 3 + i) = (Baudrate \ (256 ^ i)) Mod 256
         Next
         index = index + 6
 
         SendBuffer(index + 1) = 5
         SendBuffer(index + 2) = 4
-        colorFlag = 0
+        serialFormat = 0
         ' Builds the serial format byte. Parity goes in bits 3 and 4 (N gives 0, A gives 0x08, E
         ' gives 0x18), word size 5 to 8 becomes 0 to 3 in bits 0 and 1, and two stop bits set bit
         ' 2. For example, E, 8, 1 gives 0x1B. Text that matches no case leaves its bits at zero.
         Dim par As String = Me.ListViewComm.Items(2).SubItems(1).Text
         If par = "N" Then
-            colorFlag = colorFlag And &H7
+            serialFormat = serialFormat And &H7
         ElseIf par = "A" Then
-            colorFlag = colorFlag And &H7
-            colorFlag = colorFlag Or &H8
+            serialFormat = serialFormat And &H7
+            serialFormat = serialFormat Or &H8
         ElseIf par = "E" Then
-            colorFlag = colorFlag And &H7
-            colorFlag = colorFlag Or &H18
+            serialFormat = serialFormat And &H7
+            serialFormat = serialFormat Or &H18
         End If
-        colorFlag = colorFlag And &HFC
+        serialFormat = serialFormat And &HFC
 
         Dim ws As String = Me.ListViewComm.Items(3).SubItems(1).Text
         If ws = "5" Then
-            colorFlag = colorFlag Or &H0
+            serialFormat = serialFormat Or &H0
         ElseIf ws = "6" Then
-            colorFlag = colorFlag Or &H1
+            serialFormat = serialFormat Or &H1
         ElseIf ws = "7" Then
-            colorFlag = colorFlag Or &H2
+            serialFormat = serialFormat Or &H2
         ElseIf ws = "8" Then
-            colorFlag = colorFlag Or &H3
+            serialFormat = serialFormat Or &H3
         End If
 
         Dim sp As String = Me.ListViewComm.Items(4).SubItems(1).Text
         If sp = "1" Then
-            colorFlag = colorFlag And &HFB
+            serialFormat = serialFormat And &HFB
         ElseIf sp = "2" Then
-            colorFlag = colorFlag Or &H4
+            serialFormat = serialFormat Or &H4
         End If
 
-        ' colorFlag is a Byte, so only the first of these four bytes can be non-zero.
+        ' serialFormat is a Byte, so only the first of these four bytes can be non-zero.
         For i = 0 To 3
-            SendBuffer(index + 3 + i) = (colorFlag \ (256 ^ i)) Mod 256
+            SendBuffer(index + 3 + i) = (serialFormat \ (256 ^ i)) Mod 256
         Next
         index = index + 6
 
@@ -315,9 +315,9 @@ Partial Public Class frmModbusRtu
 
         SendBuffer(index + 1) = 5
         SendBuffer(index + 2) = 6
-        Boudrate = Val(ListViewComm.Items(5).SubItems(1).Text)
+        Baudrate = Val(ListViewComm.Items(5).SubItems(1).Text)
         For i = 0 To 3
-            SendBuffer(index + 3 + i) = (Boudrate \ (256 ^ i)) Mod 256
+            SendBuffer(index + 3 + i) = (Baudrate \ (256 ^ i)) Mod 256
         Next
         index = index + 6
         SendData(SendBuffer, 0, index + 1)
@@ -347,7 +347,7 @@ Partial Public Class frmModbusRtu
     End Function
     ''' <summary>
     ''' Holds the same rows as listRecToStr, led by a NUM line and keyed by zero-based position (0=,
-    ''' 1=, ...) as btnOpen_Click_1 reads them back. A comma inside a cell splits into extra fields
+    ''' 1=, ...) as btnOpen_Click reads them back. A comma inside a cell splits into extra fields
     ''' on load.
     ''' </summary>
     Public Function listRecToStr_S() As String
@@ -413,16 +413,16 @@ Partial Public Class frmModbusRtu
     Public Sub DownLoadRec()
         Dim SendBuffer(404) As Byte
 
-        SendBuffer(0) = Convert.ToByte(Asc("C"))
-        SendBuffer(1) = Convert.ToByte(Asc("O"))
-        SendBuffer(2) = Convert.ToByte(Asc("N"))
-        SendBuffer(3) = Convert.ToByte(Asc("F"))
-        SendBuffer(4) = Convert.ToByte(Asc("I"))
-        SendBuffer(5) = Convert.ToByte(Asc("G"))
-        SendBuffer(6) = Convert.ToByte(Asc("_"))
-        SendBuffer(7) = Convert.ToByte(Asc("S"))
-        SendBuffer(8) = Convert.ToByte(Asc("E"))
-        SendBuffer(9) = Convert.ToByte(Asc("T"))
+        SendBuffer(0) = Asc("C")
+        SendBuffer(1) = Asc("O")
+        SendBuffer(2) = Asc("N")
+        SendBuffer(3) = Asc("F")
+        SendBuffer(4) = Asc("I")
+        SendBuffer(5) = Asc("G")
+        SendBuffer(6) = Asc("_")
+        SendBuffer(7) = Asc("S")
+        SendBuffer(8) = Asc("E")
+        SendBuffer(9) = Asc("T")
         SendBuffer(10) = &H0
         SendBuffer(11) = &H0
         ' Byte 12 selects the frame kind: 1 for settings, 2 for the receive table, 3 for the
@@ -430,9 +430,7 @@ Partial Public Class frmModbusRtu
         SendBuffer(12) = &H2
 
 
-        Dim len As Integer = 0
-
-        len = GetMapValue(Me.listRecToStr, SendBuffer, 13)
+        Dim len As Integer = GetMapValue(Me.listRecToStr, SendBuffer, 13)
 
         ' A zero length means GetMapValue produced nothing. No frame is sent, so the Wait that
         ' follows in btnDownLoad_Click also times out and reports a fault.
@@ -445,21 +443,20 @@ Partial Public Class frmModbusRtu
     Public Sub DownLoadSend()
         Dim SendBuffer(404) As Byte
 
-        SendBuffer(0) = Convert.ToByte(Asc("C"))
-        SendBuffer(1) = Convert.ToByte(Asc("O"))
-        SendBuffer(2) = Convert.ToByte(Asc("N"))
-        SendBuffer(3) = Convert.ToByte(Asc("F"))
-        SendBuffer(4) = Convert.ToByte(Asc("I"))
-        SendBuffer(5) = Convert.ToByte(Asc("G"))
-        SendBuffer(6) = Convert.ToByte(Asc("_"))
-        SendBuffer(7) = Convert.ToByte(Asc("S"))
-        SendBuffer(8) = Convert.ToByte(Asc("E"))
-        SendBuffer(9) = Convert.ToByte(Asc("T"))
+        SendBuffer(0) = Asc("C")
+        SendBuffer(1) = Asc("O")
+        SendBuffer(2) = Asc("N")
+        SendBuffer(3) = Asc("F")
+        SendBuffer(4) = Asc("I")
+        SendBuffer(5) = Asc("G")
+        SendBuffer(6) = Asc("_")
+        SendBuffer(7) = Asc("S")
+        SendBuffer(8) = Asc("E")
+        SendBuffer(9) = Asc("T")
         SendBuffer(10) = &H0
         SendBuffer(11) = &H0
         SendBuffer(12) = &H3
-        Dim len As Integer = 0
-        len = GetMapValue2(Me.listSendToStr, SendBuffer, 13)
+        Dim len As Integer = GetMapValue2(Me.listSendToStr, SendBuffer, 13)
         If len = 0 Then
             MsgBox("读取数据错误Send!")
         Else
@@ -511,16 +508,16 @@ Partial Public Class frmModbusRtu
             connectTime = connectTime + 1
             If connectTime >= 3 Then
                 Dim SendBuffer(20) As Byte
-                SendBuffer(0) = Convert.ToByte(Asc("C"))
-                SendBuffer(1) = Convert.ToByte(Asc("O"))
-                SendBuffer(2) = Convert.ToByte(Asc("N"))
-                SendBuffer(3) = Convert.ToByte(Asc("F"))
-                SendBuffer(4) = Convert.ToByte(Asc("I"))
-                SendBuffer(5) = Convert.ToByte(Asc("G"))
-                SendBuffer(6) = Convert.ToByte(Asc("_"))
-                SendBuffer(7) = Convert.ToByte(Asc("G"))
-                SendBuffer(8) = Convert.ToByte(Asc("E"))
-                SendBuffer(9) = Convert.ToByte(Asc("T"))
+                SendBuffer(0) = Asc("C")
+                SendBuffer(1) = Asc("O")
+                SendBuffer(2) = Asc("N")
+                SendBuffer(3) = Asc("F")
+                SendBuffer(4) = Asc("I")
+                SendBuffer(5) = Asc("G")
+                SendBuffer(6) = Asc("_")
+                SendBuffer(7) = Asc("G")
+                SendBuffer(8) = Asc("E")
+                SendBuffer(9) = Asc("T")
                 SendBuffer(10) = &H0
                 SendBuffer(11) = &H0
                 SendBuffer(12) = &H4
@@ -534,7 +531,7 @@ Partial Public Class frmModbusRtu
     Private Sub btnSaveAs_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSaveAs.Click
         Dim str As String = ""
 
-        ' Section and key names here must match those read in btnOpen_Click_1, including
+        ' Section and key names here must match those read in btnOpen_Click, including
         ' "RS233/485 Baud" and "Trasmit CAN" as spelled. No SN key is written.
         str = "[Setting]" & vbCrLf
         str = str & "Node ID=" & ListViewComm.Items(0).SubItems(1).Text & vbCrLf
@@ -557,13 +554,13 @@ Partial Public Class frmModbusRtu
         SaveFileDialog1.FileName = ""
 
         If SaveFileDialog1.ShowDialog = DialogResult.OK Then
-            Dim FileStream As New StreamWriter(SaveFileDialog1.FileName, False, Encoding.GetEncoding("gb2312"))
-            FileStream.Write(str)
-            FileStream.Close()
+            Dim writer As New StreamWriter(SaveFileDialog1.FileName, False, Encoding.GetEncoding("gb2312"))
+            writer.Write(str)
+            writer.Close()
             MsgBox("Save As Success!")
         End If
     End Sub
-    Private Sub btnOpen_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
+    Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
         Dim fileName As String
 
         Me.OpenFileDialog1.InitialDirectory = Application.StartupPath
