@@ -27,26 +27,24 @@ Partial Public Class frmModbusRtu
 
         Dim i, k, j As Integer
         Dim c As Long
-        Dim sk As UShort
         Dim Islast As Byte
-        Dim m_binaryWrite As System.IO.FileStream
+        Dim m_binaryFile As System.IO.FileStream
         Dim m_File As String
         Dim m_binaryLen As Integer
-        Dim m_binaryR As Integer
         Dim j1 As Short
         Dim txBuf() As Byte
         '判断要加载的文件是否有效
         If OpenFileDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
             m_File = OpenFileDialog1.FileName
-            m_binaryWrite = File.OpenRead(m_File)
+            m_binaryFile = File.OpenRead(m_File)
             Try
-                m_binaryLen = CInt(m_binaryWrite.Length)
-                m_binaryR = m_binaryWrite.Read(b, 0, m_binaryLen)
+                m_binaryLen = CInt(m_binaryFile.Length)
+                m_binaryFile.Read(b, 0, m_binaryLen)
             Catch ex As ArgumentException
                 ' A file larger than b does not fit.
                 Return False
             Finally
-                m_binaryWrite.Close()
+                m_binaryFile.Close()
             End Try
         Else
             Return False
@@ -133,13 +131,12 @@ Partial Public Class frmModbusRtu
                 End If
             End If
         Next
-        sk = 0
         Islast = 0
         k = 64
         ' A block frame is &H1A, &H03, a count byte and then k data bytes. All k+5 bytes are
         ' always sent, even for a short last block. k must stay at most 255 to fit the count byte.
         ReDim txBuf(k + 4)
-        For i = 0 To CShort(m_binaryLen \ k)
+        For i = 0 To m_binaryLen \ k
             txBuf(0) = &H1A
             txBuf(1) = &H3
             ' This is the last block once 64 or fewer bytes remain. For 1000 bytes, blocks 0 to 14
@@ -148,7 +145,7 @@ Partial Public Class frmModbusRtu
             If ((m_binaryLen - k) > (i * k)) Then
                 txBuf(2) = k
             Else
-                txBuf(2) = CByte(m_binaryLen - (i * k))
+                txBuf(2) = m_binaryLen - (i * k)
                 Islast = 1
             End If
             For j1 = 0 To txBuf(2) - 1
@@ -184,7 +181,7 @@ Partial Public Class frmModbusRtu
             If Islast = 1 Then
                 Exit For
             End If
-            ProgressBar1.Value = i * 100 / CShort(m_binaryLen \ k)
+            ProgressBar1.Value = i * 100 / (m_binaryLen \ k)
             labProcess.Text = ProgressBar1.Value.ToString + "%"
         Next
 
@@ -247,11 +244,11 @@ Partial Public Class frmModbusRtu
         Try
             With moRS232
                 .Port = gComNum
-                .BaudRate = Integer.Parse("57600")
+                .BaudRate = 57600
                 .DataBit = 8
                 .StopBit = Rs232.DataStopBit.StopBit_1
                 .Parity = Rs232.DataParity.Parity_Even
-                .Timeout = Integer.Parse("100")
+                .Timeout = 100
             End With
 
             moRS232.Open()
@@ -319,13 +316,13 @@ Partial Public Class frmModbusRtu
     ''' <summary>
     ''' Checksum is the XOR of the first TXLEN bytes. A zero length gives 0.
     ''' </summary>
-    Private Function Crccalc(ByRef TXBUFFER() As Byte, ByVal TXLEN As Long) As Byte
-        Dim Crc8 As Byte
+    Private Function XorChecksum(ByRef TXBUFFER() As Byte, ByVal TXLEN As Long) As Byte
+        Dim sum As Byte
         Dim count As Long
         For count = 0 To TXLEN - 1
-            Crc8 = Crc8 Xor TXBUFFER(count)
+            sum = sum Xor TXBUFFER(count)
         Next
-        Return Crc8
+        Return sum
     End Function
     Private Sub cmdOpen_Click()
 
@@ -346,19 +343,18 @@ Partial Public Class frmModbusRtu
             Slen = bReader.Read(bin, 0, Slen)
             bReader.Close()
         End If
-        Dim i, x, y As Long
-        ' Long assignment rounds to the nearest whole number. For example, 1000 bytes gives BAnk 4
-        ' and BINLEN 1279, so the image is padded with &HFF to 1280 bytes, which is BAnk+1 full
-        ' pages of 256. Any remainder under 128 rounds down, and the extra page still covers it.
-        BAnk = Slen / 256
-        BINLEN = (BAnk + 1) * 256 - 1
+        Dim i As Long
+        ' Long assignment rounds to the nearest whole number. For example, 1000 bytes gives
+        ' LastPage 4 and BINLEN 1279, so the image is padded with &HFF to 1280 bytes, which is
+        ' LastPage+1 full pages of 256. Any remainder under 128 rounds down, and the extra page
+        ' still covers it.
+        LastPage = Slen / 256
+        BINLEN = (LastPage + 1) * 256 - 1
         Progresswrite.Maximum = BINLEN
         Progresswrite.Minimum = 0
         Progresswrite.Value = 0
         ReDim Binfile(BINLEN + 1)
         For i = 0 To BINLEN
-            x = i Mod 256
-            y = i / 256
             If i < Slen Then
                 Binfile(i) = bin(i)
             Else
@@ -371,7 +367,7 @@ Partial Public Class frmModbusRtu
         Dim j, X As Long
         Dim buf(2) As Byte
         Dim Start, endt As Long
-        Dim crc As Byte
+        Dim checksum As Byte
         buf(0) = &H43
         buf(1) = &HBC
         SendBinData(buf, 2, 1)
@@ -385,10 +381,10 @@ Partial Public Class frmModbusRtu
         Labstate.Text = "Earse flash ok"
         Start = Environment.TickCount
         Labstate.Text = "Writing"
-        ' Writes BAnk+1 pages of 256 bytes each. For each page it sends the command pair, then the
-        ' address and its checksum, and then the data. One byte is sent per call with no reply
+        ' Writes LastPage+1 pages of 256 bytes each. For each page it sends the command pair, then
+        ' the address and its checksum, and then the data. One byte is sent per call with no reply
         ' expected, except after the final checksum byte.
-        For X = 0 To BAnk
+        For X = 0 To LastPage
             ReDim buf(2)
             buf(0) = &H31
             buf(1) = &HCE
@@ -398,23 +394,23 @@ Partial Public Class frmModbusRtu
             ' and the last byte is 0, so page X starts X*256 bytes on. For example, X=3 gives 08 00
             ' 03 00 and X=259 gives 08 01 03 00, followed by the XOR checksum of those four bytes.
             buf(0) = &H8
-            buf(1) = CByte(X \ 256)
+            buf(1) = X \ 256
             buf(2) = X Mod 256
             buf(3) = 0
-            buf(4) = Crccalc(buf, 4)
+            buf(4) = XorChecksum(buf, 4)
             SendBinData(buf, 5, 1)
             ReDim buf(0)
             buf(0) = &HFF
             SendBinData(buf, 1, 0)
             ' Starting at &HFF folds the &HFF byte sent just before into the XOR of the 256 data
             ' bytes.
-            crc = &HFF
+            checksum = &HFF
             For j = 0 To 255
                 buf(0) = Binfile(X * 256 + j)
                 SendBinData(buf, 1, 0)
-                crc = crc Xor buf(0)
+                checksum = checksum Xor buf(0)
             Next
-            buf(0) = crc
+            buf(0) = checksum
             ' 1 only when the page checksum is answered in time with &H79.
             If (SendBinData(buf, 1, 1) <> 1) Then
                 MsgBox("Write flash error")

@@ -105,7 +105,7 @@ Partial Public Class frmModbusRtu
     ''' </summary>
     Dim BINLEN As Long
     Dim Slen As Long
-    Dim BAnk As Long
+    Dim LastPage As Long
 
     ''' <summary>
     ''' Declared without bounds, so this stays Nothing until it is assigned or ReDim'd. Indexing it
