@@ -27,15 +27,12 @@ Partial Public Class frmModbusRtu
         Me.OpenFileDialog1.FileName = ""
 
         If Me.OpenFileDialog1.ShowDialog() = DialogResult.OK Then
-            Dim Str As String
             Dim fs As FileStream
-            Dim readLength As Integer
 
-            Str = Me.OpenFileDialog1.FileName
-            fs = File.OpenRead(Str)
+            fs = File.OpenRead(Me.OpenFileDialog1.FileName)
             Try
                 length = CInt(fs.Length)
-                readLength = fs.Read(app, 0, length)
+                fs.Read(app, 0, length)
             Catch ex As ArgumentException
                 Return False
             Finally
@@ -258,7 +255,7 @@ Partial Public Class frmModbusRtu
                     ' Two bytes, high first, give the version in hundredths. For example 0x00,
                     ' 0xD7 is 215 and shows as "2.15".
                     HardVer = inBuf(2) * 256 + inBuf(3)
-                    Me.labVer.Text = Microsoft.VisualBasic.Format((HardVer) / 100, "###0.##")
+                    Me.labVer.Text = Microsoft.VisualBasic.Format(HardVer / 100, "###0.##")
                     Return True
                 End If
             End If
@@ -289,7 +286,7 @@ Partial Public Class frmModbusRtu
             If inBufIndex = 31 Then
                 If CHKPage(inBuf, inBufIndex) > 0 Then
                     If inBuf(1) = &H13 Then
-                        For i = 0 To 25
+                        For i = 0 To RS232_CFG_LEN_VER201 - 1
                             mCFG(i) = inBuf(i + 2)
                         Next i
 
@@ -423,16 +420,16 @@ Partial Public Class frmModbusRtu
     Private Sub btnWrite_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnWrite.Click
         Dim i, j As Int32, CRC As Integer
         ' The frame is address 1, function 0x06, the 26 settings, a CRC over those 28 bytes high
-        ' byte first, and 27 in byte 30, so vWrite must hold 31 bytes.
+        ' byte first, and the end byte &H1B in byte 30, so vWrite must hold 31 bytes.
         vWrite(0) = 1
         vWrite(1) = &H6
-        For i = 0 To 25
+        For i = 0 To RS232_CFG_LEN_VER201 - 1
             vWrite(i + 2) = mCFG(i)
         Next i
         CRC = CRC16(vWrite, 28)
         vWrite(28) = (CRC >> 8)
         vWrite(29) = (CRC And &HFF)
-        vWrite(30) = 27
+        vWrite(30) = &H1B
         inBufIndex = 0
         moRS232.PurgeBuffer(Rs232.PurgeBuffers.TxClear)
         moRS232.Write(vWrite)
@@ -450,7 +447,7 @@ Partial Public Class frmModbusRtu
                         If inBuf(1) = &H16 Then
                             ' The reply must echo all 26 settings. Any byte that differs from mCFG
                             ' counts as a failed write.
-                            For j = 0 To 25
+                            For j = 0 To RS232_CFG_LEN_VER201 - 1
                                 If mCFG(j) <> inBuf(j + 2) Then
                                     MsgBox("设置参数失败！")
                                     Exit Sub
@@ -598,17 +595,14 @@ Partial Public Class frmModbusRtu
         Dim s As String = Me.txtSendSign.Text.ToUpper
         Dim strs() As String
         Dim i As Integer
-        Dim cnt As Byte
         s = s.Trim(" ")
         ' The last token goes to mCFG(10). Fewer than four tokens update only the low slots and
         ' keep the rest. A bad token, or a fifth one, stops the loop after the earlier slots are
         ' already written.
         strs = s.Split(" ")
-        cnt = 0
         For i = 0 To strs.Length - 1
             If i < 4 AndAlso CHKdat(strs(strs.Length - 1 - i)) = True Then
                 mCFG(10 + i) = HexToDec(strs(strs.Length - 1 - i))
-                cnt = cnt + 1
             Else
                 MsgBox("数据格式错误！")
                 Exit Sub
@@ -628,15 +622,12 @@ Partial Public Class frmModbusRtu
         Dim s As String = Me.txtFilterMask.Text.ToUpper
         Dim strs() As String
         Dim i As Integer
-        Dim cnt As Byte
         s = s.Trim(" ")
         strs = s.Split(" ")
-        cnt = 0
         For i = 0 To strs.Length - 1
             If i < 4 AndAlso CHKdat(strs(strs.Length - 1 - i)) = True Then
                 ' Same token order as txtSendSign, with slots 16 to 19.
                 mCFG(16 + i) = HexToDec(strs(strs.Length - 1 - i))
-                cnt = cnt + 1
             Else
                 MsgBox("数据格式错误！")
                 Exit Sub
@@ -648,15 +639,12 @@ Partial Public Class frmModbusRtu
         Dim s As String = Me.txtFilterID.Text.ToUpper
         Dim strs() As String
         Dim i As Integer
-        Dim cnt As Byte
         s = s.Trim(" ")
         strs = s.Split(" ")
-        cnt = 0
         For i = 0 To strs.Length - 1
             If i < 4 AndAlso CHKdat(strs(strs.Length - 1 - i)) = True Then
                 ' Same token order, with slots 20 to 23.
                 mCFG(20 + i) = HexToDec(strs(strs.Length - 1 - i))
-                cnt = cnt + 1
             Else
                 MsgBox("数据格式错误！")
                 Exit Sub
@@ -672,20 +660,20 @@ Partial Public Class frmModbusRtu
             ' Items are matched by their caption text exactly as written. The stored value is the
             ' selected index, not a baud rate.
             If item.SubItems(0).Text = "RS233/485 Baud" Then
-                Dim SelectedBaud As Integer = CInt(Me.cmbComm.SelectedIndex.ToString)
+                Dim SelectedBaud As Integer = Me.cmbComm.SelectedIndex
                 If SelectedBaud <> CDbl(item.SubItems(1).Text) Then
                     item.BackColor = UpdateColor
                     item.SubItems(1).Text = Me.cmbComm.SelectedIndex.ToString
                 End If
             ElseIf item.SubItems(0).Text = "CAN Baudrate" Then
-                Dim SelectedBaud As Integer = CInt(Me.cmbComm.SelectedIndex.ToString)
+                Dim SelectedBaud As Integer = Me.cmbComm.SelectedIndex
                 If SelectedBaud <> CDbl(item.SubItems(1).Text) Then
                     item.BackColor = UpdateColor
                     item.SubItems(1).Text = Me.cmbComm.SelectedIndex.ToString
                 End If
             Else
-                Dim Ver As String = item.SubItems(1).Text
-                If Ver <> Me.txtComEdit.Text Then
+                Dim oldText As String = item.SubItems(1).Text
+                If oldText <> Me.txtComEdit.Text Then
                     item.BackColor = UpdateColor
                     item.SubItems(1).Text = Me.txtComEdit.Text
                 End If

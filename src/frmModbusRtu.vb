@@ -80,22 +80,20 @@ Partial Public Class frmModbusRtu
     Private HardVer As Integer
     Private Const RS232_CFG_LEN_VER201 As Integer = 26
     ''' <summary>
-    ''' Holds 27 bytes (indices 0 to 26). That is RS232_CFG_LEN_VER201 plus one, and it matches the
-    ''' last byte of vRead and vVer.
+    ''' Holds 27 bytes (indices 0 to 26), RS232_CFG_LEN_VER201 plus one.
     ''' </summary>
     Private mCFG(RS232_CFG_LEN_VER201) As Byte
 
     ''' <summary>
     ''' Upper bound 30 gives 31 bytes, four more than mCFG. Changing RS232_CFG_LEN_VER201 resizes
-    ''' mCFG and vWrite together and changes the length byte in vRead and vVer, so they stay
-    ''' consistent.
+    ''' mCFG and vWrite together.
     ''' </summary>
     Private vWrite(RS232_CFG_LEN_VER201 + 4) As Byte
     ''' <summary>
-    ''' The last element is computed at compile time as 26 + 1 = 27, the element count of mCFG.
+    ''' The last element is the frame's end byte &amp;H1B, which CHKPage also checks in the reply.
     ''' </summary>
-    Private vRead() As Byte = {1, 3, 0, 0, 0, 0, RS232_CFG_LEN_VER201 + 1}
-    Private vVer() As Byte = {1, 2, 0, 0, 0, 0, RS232_CFG_LEN_VER201 + 1}
+    Private vRead() As Byte = {1, 3, 0, 0, 0, 0, &H1B}
+    Private vVer() As Byte = {1, 2, 0, 0, 0, 0, &H1B}
 
     '升级程序所用
 
